@@ -95,4 +95,47 @@ Public Class SendEmailTests
         Dim client = Open("", page)
         Assert.Matches("(?m)^Close_Window\(\);", PostBack(client, page, "CloseButton").Content.ReadAsStringAsync().Result)
     End Sub
+
+    <Fact>
+    Sub OpensOnlyForASignedInSessionWithATemplate()
+        Assert.Contains("timed out", New HttpClient().GetStringAsync("http://127.0.0.1:8080" & Window).Result)
+        Dim page As String
+        Open("PassiveNode=True", page)
+        Assert.Contains("class=""aspNetDisabled stLink_Disabled"">", page)
+        Assert.DoesNotContain("SendEmailButton&#39;", page)
+        Sql("UPDATE EmailTemplates SET Category = 'None'")
+        Try
+            Open("", page)
+        Finally
+            Sql("UPDATE EmailTemplates SET Category = 'Self Destruct Message Email'")
+        End Try
+        Assert.Contains("could not be found", page)
+    End Sub
+
+    <Fact>
+    Sub SendsToATypedAddressWithoutAccountOrRecord()
+        Dim values = Message().Split("&"c)(0)
+        Dim mail = Send(values, "nobody@example.com")
+        Assert.Contains("<p>Hi,</p>", mail)
+        Assert.Contains("Your user ID: </p>", mail)
+        Assert.Equal("0/0", Audits(values, "from the main Tools Menu to the email address of nobody@example.com."))
+    End Sub
+
+    <Fact>
+    Sub StopsAtAMalformedAddressAfterStoringIt()
+        Dim values = Message(), answer As String
+        Assert.Equal("", Send(values, "not an address", answer))
+        Assert.StartsWith("500", answer)
+        Assert.Equal("", Audits(values, "%"))
+        Assert.Equal("not an address", Recipient(values))
+    End Sub
+
+    <Fact>
+    Sub DropsTheRecordAfterSendingFromPasswordsHome()
+        Dim values = Message(), page As String
+        Dim client = Open(values, page, Window & "&NavFrom=PasswordsHome")
+        PostBack(client, page, "SendEmailButton", "Ann Lee")
+        PostBack(client, page, "SendEmailButton", "Ann Lee")
+        Assert.Matches("^[1-9]\d*/[1-9]\d* 0/0$", Audits(values, "%"))
+    End Sub
 End Class
