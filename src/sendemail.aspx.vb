@@ -155,7 +155,7 @@ Public Class selfdestructcreate_sendemail
             ' Replace swaps every occurrence, so the first matching row fills all placeholders and
             ' any later rows find none left to replace.
             For Each dr As DataRow In dt.Rows
-                strEmailBody = Replace(strEmailBody, "[ToFirstName]", dr("FirstName").ToString())
+                strEmailBody = Replace(strEmailBody, "[ToFirstName]", HttpUtility.HtmlEncode(dr("FirstName").ToString()))
                 strEmailBody = Replace(strEmailBody, "[ToUserID]", dr("UserID").ToString())
                 strEmailBody = Replace(strEmailBody, "[UserName]", HttpUtility.HtmlEncode(Session("FirstName") & " " & Session("Surname")))
             Next

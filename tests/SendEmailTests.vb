@@ -87,6 +87,8 @@ Public Class SendEmailTests
         Assert.Contains("<p>Hi Ann,</p>", mail)
         Assert.Equal("ann@example.com", Recipient(values))
         Assert.Matches("^[1-9]\d*/[1-9]\d*$", Audits(values, "for the Password Record 'Mail server' (Servers) to the email address of ann@example.com. Reason: Handover."))
+        Sql("INSERT INTO UserAccounts (FirstName, EmailAddress) VALUES ('R&D', 'rd@example.com')")
+        Assert.Contains("<p>Hi R&amp;D,</p>", Send(Message(), "rd@example.com"))
     End Sub
 
     <Fact>
