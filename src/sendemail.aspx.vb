@@ -181,10 +181,12 @@ Public Class selfdestructcreate_sendemail
         mail.Body = strEmailBody
 
         ' Send the email ...
-        smtp.Send(mail)
-
-        mail.Dispose()
-        smtp.Dispose()
+        Try
+            smtp.Send(mail)
+        Finally
+            mail.Dispose()
+            smtp.Dispose()
+        End Try
     End Sub
 
     Sub AddAuditingData()
@@ -237,35 +239,35 @@ Public Class selfdestructcreate_sendemail
         Dim strReason As String = ""
 
         Try
-            Dim myConnWrite As New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+            Using myConnWrite As New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
-            ' Open the database
-            myConnWrite.Open()
+                ' Open the database
+                myConnWrite.Open()
 
-            ' SELECT statement ...
-            Dim strSQLStatement As String = "SELECT * FROM [SelfDestruct] "
-            ' OleDb binds "?" parameters by position, not by name, so the order of added
-            ' parameters must match.
-            strSQLStatement &= "WHERE (SelfDestructID = ?)"
+                ' SELECT statement ...
+                Dim strSQLStatement As String = "SELECT * FROM [SelfDestruct] "
+                ' OleDb binds "?" parameters by position, not by name, so the order of added
+                ' parameters must match.
+                strSQLStatement &= "WHERE (SelfDestructID = ?)"
 
-            ' Set up the command with the statement and connection we just created
-            Dim myCommand As New OleDb.OleDbCommand(strSQLStatement, myConnWrite)
+                ' Set up the command with the statement and connection we just created
+                Using myCommand As New OleDb.OleDbCommand(strSQLStatement, myConnWrite)
 
 
-            myCommand.Parameters.AddWithValue("SelfDestructID", Session("SelfDestructID"))
+                    myCommand.Parameters.AddWithValue("SelfDestructID", Session("SelfDestructID"))
 
-            ' Specify a DataReader which just reads data, and can't be used to write data
-            Dim myReader As OleDb.OleDbDataReader = myCommand.ExecuteReader()
+                    ' Specify a DataReader which just reads data, and can't be used to write data
+                    Using myReader As OleDb.OleDbDataReader = myCommand.ExecuteReader()
 
-            If myReader.HasRows Then
-                While myReader.Read
-                    strReason = myReader("Reason").ToString
-                End While
-            End If
+                        If myReader.HasRows Then
+                            While myReader.Read
+                                strReason = myReader("Reason").ToString
+                            End While
+                        End If
 
-            myReader.Dispose()
-            myCommand.Dispose()
-            myConnWrite.Dispose()
+                    End Using
+                End Using
+            End Using
 
         Catch ex As Exception
             ' handle the error
