@@ -100,7 +100,7 @@ Public Class selfdestructcreate_sendemail
 
 
         ' Both handlers use the key "CloseWindow", but only one of them runs per postback.
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", strScript.ToString, True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", strScript, True)
 
     End Sub
 
@@ -271,10 +271,10 @@ Public Class selfdestructcreate_sendemail
 
         Catch ex As Exception
             ' handle the error
-            Current.Session("ErrorCode") = ex.Message.ToString()
-            Current.Session("stacktrace") = ex.StackTrace.ToString()
+            Current.Session("ErrorCode") = ex.Message
+            Current.Session("stacktrace") = ex.StackTrace
 
-            Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString() & ", StackTrace = " & ex.StackTrace.ToString(), "Error")
+            Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message & ", StackTrace = " & ex.StackTrace, "Error")
         End Try
 
         Return strReason
@@ -287,7 +287,7 @@ Public Class selfdestructcreate_sendemail
         dt = QueryEmailTemplateByCategory("Self Destruct Message Email")
 
         If dt.Rows.Count = 0 Then
-            Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodBase.GetCurrentMethod().Name.ToString
+            Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodBase.GetCurrentMethod().Name
             ' Passing False does not end the response, so an empty body is returned and Page_Load
             ' still runs its replacements on it.
             Response.Redirect("/error/recordnotfound.aspx", False)
@@ -314,7 +314,7 @@ Public Class selfdestructcreate_sendemail
 
         strScript = "Close_Window();"
 
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", strScript.ToString, True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", strScript, True)
 
     End Sub
 
