@@ -68,7 +68,6 @@ Public Class selfdestructcreate_sendemail
     End Sub
 
     Protected Sub SendEmailButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles SendEmailButton.Click
-        Dim strScript As String = ""
         Dim strEmailAddress As String = ""
 
         ' A value picked from the list takes precedence over typed text. The same rule appears in
@@ -96,11 +95,8 @@ Public Class selfdestructcreate_sendemail
         End If
 
 
-        strScript = "EmailSent();"
-
-
         ' Both handlers use the key "CloseWindow", but only one of them runs per postback.
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", strScript, True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", "EmailSent();", True)
 
     End Sub
 
@@ -305,16 +301,12 @@ Public Class selfdestructcreate_sendemail
     End Function
 
     Protected Sub CloseButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles CloseButton.Click
-        Dim strScript As String = ""
-
         If Request.QueryString("NavFrom") = "PasswordsHome" Then
             Session("PasswordListID") = Session("PasswordFolderID")
             Session.Remove("PasswordID")
         End If
 
-        strScript = "Close_Window();"
-
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", strScript, True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", "Close_Window();", True)
 
     End Sub
 
