@@ -136,8 +136,7 @@ Public Class selfdestructcreate_sendemail
         ' Fill in the recipient details depending on whether the query returns at least 1 user account
         strEmailBody = RadEditor1.Content
 
-        Dim dt As DataTable = New DataTable
-        dt = QueryUserByEmailAddress(ToEmailAddress)
+        Dim dt As DataTable = QueryUserByEmailAddress(ToEmailAddress)
 
         ' With no matching account the greeting loses its name, e.g. "Hi [ToFirstName]," becomes
         ' "Hi ," and then "Hi,".
@@ -279,8 +278,7 @@ Public Class selfdestructcreate_sendemail
     Function ReturnEmailTemplateContent() As String
         Dim EmailBody As String = ""
 
-        Dim dt As DataTable = New DataTable
-        dt = QueryEmailTemplateByCategory("Self Destruct Message Email")
+        Dim dt As DataTable = QueryEmailTemplateByCategory("Self Destruct Message Email")
 
         If dt.Rows.Count = 0 Then
             Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodBase.GetCurrentMethod().Name
